@@ -91,3 +91,23 @@ CREATE TABLE Aud_UserSucursal (
     AsignadoAUsuario NVARCHAR(50) NULL,
     Sucursal NVARCHAR(100) NULL
 );
+
+-- Taxes per document: each tax (IMP) of a ledger document and its amount in the document's currency.
+CREATE TABLE gMaestraSAT_Impuestos (
+    NUM_DOC NUMERIC(9, 0) NOT NULL,
+    IMP NVARCHAR(50) NOT NULL,
+    Importe FLOAT NULL
+);
+
+-- The log that CLS_BitacoraBAL writes.
+CREATE TABLE Aud_Bitacora (
+    Fecha DATETIME NULL,
+    Usuario NVARCHAR(50) NULL,
+    Proceso NVARCHAR(100) NULL,
+    Archivo NVARCHAR(500) NULL,
+    Ruta NVARCHAR(500) NULL,
+    Numero INT NULL,
+    Mensaje NVARCHAR(4000) NULL,
+    Origen NVARCHAR(100) NULL,
+    Observaciones NVARCHAR(4000) NULL
+);

@@ -1,12 +1,9 @@
 using DevExpress.XtraEditors;
-using LORVAVEX.MINETRA.Common;
-using LORVAVEX.MINETRA.Logic;
 using LORVAVEX.MINETRA.Satellite.Current;
 using LORVAVEX.MINETRA.Satelites.Guardata.Core.BusinessLayer;
 using LORVAVEX.MINETRA.Satelites.Guardata.Core.EntityObjects;
 using LORVAVEX.MINETRA.Satelites.GuardataConsumoZ.Core.BusinessLayer;
 using LORVAVEX.MINETRA.Satelites.GuardataConsumoZ.Core.EntityObjects;
-using LORVAVEX.MINETRA.Satelites.GuardataConsumoZ.Core.Util;
 using LORVAVEX.PROCNASA;
 using LORVAVEX.PROCNASA.BackgroundTask;
 using System;
@@ -15,10 +12,7 @@ using System.Data;
 using System.Data.OleDb;
 using System.Windows.Forms;
 using System.Linq;
-using DevExpress.XtraGrid.Views.Grid.ViewInfo;
-using DevExpress.Utils.Menu;
 
-using Catalog = LORVAVEX.MINETRA.Common.Catalog;
 using gMaestraInfo = LORVAVEX.MINETRA.Satelites.GuardataConsumoZ.Core.EntityObjects.CLS_gMaestraInfo;
 using GuardataMaestraInfo = LORVAVEX.MINETRA.Satelites.Guardata.Core.EntityObjects.CLS_gMaestraInfo;
 using DevExpress.XtraGrid.Columns;
@@ -26,12 +20,10 @@ using LORVAVEX.MINETRA.Satellite.Current.EntityObjects;
 using LORVAVEX.MINETRA.WinForms;
 using DevExpress.XtraBars;
 using DevExpress.XtraSplashScreen;
-using DevExpress.XtraEditors.Controls;
 using DevExpress.XtraGrid.Views.Grid;
 using AuditaNETConsumoZ.Controls;
 using DevExpress.XtraGrid.Views.Base;
 using DevExpress.Data;
-using LORVAVEX.MINETRA.Guardata.Core.EntityObjects;
 using AuditaNETConsumoZ.Properties;
 
 namespace AuditaNETConsumoZ.Forms

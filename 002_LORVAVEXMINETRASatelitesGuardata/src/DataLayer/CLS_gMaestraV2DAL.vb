@@ -1,7 +1,5 @@
 Imports LORVAVEX.PROCNASA
 Imports LORVAVEX.PROCNASA.DataAccess
-Imports LORVAVEX.PROCNASA.Query
-Imports LORVAVEX.PROCNASA.Query.Elements
 
 
 Imports LORVAVEX.MINETRA.Satelites.Guardata.Core
