@@ -181,7 +181,9 @@ namespace DevExpress.XtraGrid
                 Columns.Clear();
                 IList rows = value as IList ?? new object[0];
                 if (mainView.CheckMarks != null)
-                    Columns.Add(new DataGridViewCheckBoxColumn { Name = CheckColumn, HeaderText = "", Width = 30 });
+                    Columns.Add(new DataGridViewCheckBoxColumn { Name = CheckColumn, HeaderText = "", Width = 30, AutoSizeMode = DataGridViewAutoSizeColumnMode.None });
+                if (mainView.OptionsView.ShowPreview && mainView.PreviewFieldName != null)
+                    Columns.Add(new DataGridViewTextBoxColumn { Name = PreviewColumn, HeaderText = "", DataPropertyName = mainView.PreviewFieldName, ReadOnly = true, AutoSizeMode = DataGridViewAutoSizeColumnMode.None, Width = 160, DefaultCellStyle = { ForeColor = System.Drawing.Color.Blue } });
                 foreach (GridColumn column in mainView.Columns.Where(c => c.Visible))
                 {
                     string header = column.Caption;
@@ -192,8 +194,6 @@ namespace DevExpress.XtraGrid
                     }
                     Columns.Add(new DataGridViewTextBoxColumn { Name = column.FieldName, HeaderText = header, Tag = column, ReadOnly = true, DataPropertyName = column.UnboundType == UnboundColumnType.Bound ? column.FieldName : null, DefaultCellStyle = { Format = column.DisplayFormat.FormatString } });
                 }
-                if (mainView.OptionsView.ShowPreview && mainView.PreviewFieldName != null)
-                    Columns.Add(new DataGridViewTextBoxColumn { Name = PreviewColumn, HeaderText = "", DataPropertyName = mainView.PreviewFieldName, ReadOnly = true, AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill, MinimumWidth = 200 });
                 base.DataSource = value;
             }
         }
