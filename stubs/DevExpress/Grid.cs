@@ -132,7 +132,7 @@ namespace DevExpress.XtraGrid.Views.Grid
         {
         }
 
-        public void RefreshData()
+        internal void RefreshData()
         {
             if (GridControl != null) GridControl.DataSource = GridControl.DataSource;
         }

@@ -33,7 +33,7 @@ namespace LORVAVEX.MINETRA.WinForms
             return selection[index];
         }
 
-        public bool IsSelected(object row)
+        internal bool IsSelected(object row)
         {
             return selection.Contains(row);
         }

@@ -100,9 +100,16 @@ namespace LORVAVEX.PROCNASA.DataAccess
         }
 
         /// <summary>Splits a batch at ';' and at each top-level keyword that starts a statement.</summary>
-        static IEnumerable<string> Split(string sql)
+        static List<string> Split(string sql)
         {
+            List<string> statements = new List<string>();
             StringBuilder current = new StringBuilder();
+            void Flush()
+            {
+                if (current.ToString().Trim().Length > 0) statements.Add(current.ToString().Trim());
+                current.Clear();
+            }
+
             int depth = 0;
             bool awaitingSelect = false;
             for (int i = 0; i < sql.Length; i++)
@@ -122,8 +129,7 @@ namespace LORVAVEX.PROCNASA.DataAccess
                 if (c == ')') depth--;
                 if (depth == 0 && c == ';')
                 {
-                    if (current.ToString().Trim().Length > 0) yield return current.ToString().Trim();
-                    current.Clear();
+                    Flush();
                     continue;
                 }
                 if (depth == 0 && char.IsLetter(c) && (i == 0 || !(char.IsLetterOrDigit(sql[i - 1]) || sql[i - 1] == '_' || sql[i - 1] == '@' || sql[i - 1] == '#' || sql[i - 1] == '.')))
@@ -135,8 +141,7 @@ namespace LORVAVEX.PROCNASA.DataAccess
                         awaitingSelect = false;
                     else if (Array.IndexOf(StatementStarts, word) >= 0)
                     {
-                        if (current.ToString().Trim().Length > 0) yield return current.ToString().Trim();
-                        current.Clear();
+                        Flush();
                         awaitingSelect = word == "INSERT";
                     }
                     current.Append(sql, i, end - i);
@@ -145,7 +150,8 @@ namespace LORVAVEX.PROCNASA.DataAccess
                 }
                 current.Append(c);
             }
-            if (current.ToString().Trim().Length > 0) yield return current.ToString().Trim();
+            Flush();
+            return statements;
         }
     }
 }
