@@ -8,7 +8,7 @@ namespace AuditaNETConsumoZ.Properties
         public static Settings Default { get; } = (Settings)Synchronized(new Settings());
 
         /// <summary>The database, a SQLite connection string.</summary>
-        [UserScopedSetting, DefaultSettingValue("Data Source=consumoz.db")]
+        [ApplicationScopedSetting, DefaultSettingValue("Data Source=consumoz.db")]
         public string ConnectionString
         {
             get { return (string)this["ConnectionString"]; }
@@ -16,7 +16,7 @@ namespace AuditaNETConsumoZ.Properties
         }
 
         /// <summary>The user's initials, a plain stand-in for signing in.</summary>
-        [UserScopedSetting, DefaultSettingValue("ADMIN")]
+        [ApplicationScopedSetting, DefaultSettingValue("ADMIN")]
         public string Iniciales
         {
             get { return (string)this["Iniciales"]; }
@@ -24,7 +24,7 @@ namespace AuditaNETConsumoZ.Properties
         }
 
         /// <summary>The origins that the window reads, as a list of quoted values.</summary>
-        [UserScopedSetting, DefaultSettingValue("'Clientes','Proveedores','Recibos de Nómina'")]
+        [ApplicationScopedSetting, DefaultSettingValue("'Clientes','Proveedores','Recibos de Nómina'")]
         public string Origenes
         {
             get { return (string)this["Origenes"]; }
