@@ -181,7 +181,7 @@ namespace DevExpress.XtraGrid
                 Columns.Clear();
                 IList rows = value as IList ?? new object[0];
                 if (mainView.CheckMarks != null)
-                    Columns.Add(new DataGridViewCheckBoxColumn { Name = CheckColumn, HeaderText = "", Width = 30, AutoSizeMode = DataGridViewAutoSizeColumnMode.None });
+                    Columns.Add(new DataGridViewCheckBoxColumn { CellTemplate = new CheckMarkCell(), Name = CheckColumn, HeaderText = "", ReadOnly = true, Width = 30, AutoSizeMode = DataGridViewAutoSizeColumnMode.None });
                 if (mainView.OptionsView.ShowPreview && mainView.PreviewFieldName != null)
                     Columns.Add(new DataGridViewTextBoxColumn { Name = PreviewColumn, HeaderText = "", DataPropertyName = mainView.PreviewFieldName, ReadOnly = true, AutoSizeMode = DataGridViewAutoSizeColumnMode.None, Width = 160, DefaultCellStyle = { ForeColor = System.Drawing.Color.Blue } });
                 foreach (GridColumn column in mainView.Columns.Where(c => c.Visible))
@@ -202,18 +202,26 @@ namespace DevExpress.XtraGrid
         {
             object row = Rows[e.RowIndex].DataBoundItem;
             GridColumn column = Columns[e.ColumnIndex].Tag as GridColumn;
-            if (Columns[e.ColumnIndex].Name == CheckColumn)
-                e.Value = mainView.CheckMarks.IsSelected(row);
-            else if (column != null && column.UnboundType != UnboundColumnType.Bound)
+            if (column != null && column.UnboundType != UnboundColumnType.Bound)
                 e.Value = mainView.GetValue(column, row, e.RowIndex);
             base.OnCellFormatting(e);
         }
 
-        protected override void OnCellContentClick(DataGridViewCellEventArgs e)
+        protected override void OnCellClick(DataGridViewCellEventArgs e)
         {
             if (e.RowIndex >= 0 && Columns[e.ColumnIndex].Name == CheckColumn)
                 mainView.CheckMarks.SelectRow(e.RowIndex, !mainView.CheckMarks.IsSelected(Rows[e.RowIndex].DataBoundItem));
-            base.OnCellContentClick(e);
+            base.OnCellClick(e);
+        }
+
+        /// <summary>A check mark's cell: its value is whether the selection holds its row.</summary>
+        class CheckMarkCell : DataGridViewCheckBoxCell
+        {
+            protected override object GetValue(int rowIndex)
+            {
+                GridControl grid = (GridControl)DataGridView;
+                return grid.mainView.CheckMarks.IsSelected(grid.Rows[rowIndex].DataBoundItem);
+            }
         }
 
         protected override void OnColumnHeaderMouseClick(DataGridViewCellMouseEventArgs e)
