@@ -133,6 +133,7 @@ namespace AuditaNETConsumoZ.Forms
                                         ImpuestoColumn.SummaryItem.DisplayFormat = "{0:C}";
                                         ImpuestoColumn.SummaryItem.SummaryType = DevExpress.Data.SummaryItemType.Sum;
 
+                                        ImportGrid1View.CustomUnboundColumnData -= ImportGrid1View_CustomUnboundColumnData;
                                         ImportGrid1View.CustomUnboundColumnData += ImportGrid1View_CustomUnboundColumnData;
                                         columnasNuevas.Add(ImpuestoColumn.FieldName);
                                     }
@@ -174,6 +175,7 @@ namespace AuditaNETConsumoZ.Forms
 
 
                                 ctrL_GeneralAgrupacion1.AgrupacionIdList.Reverse();
+                                TrabajadoresEspiritbarButtonItem.Enabled = false;
 
                                 foreach (int Agrupacion in ctrL_GeneralAgrupacion1.AgrupacionIdList)
                                 {
@@ -187,8 +189,6 @@ namespace AuditaNETConsumoZ.Forms
 
                                             if (info.Origen.Trim() == "Recibos de Nómina" && string.Equals(info.TipoComprobante, "egreso"))
                                                 TrabajadoresEspiritbarButtonItem.Enabled = true;
-                                            else
-                                                TrabajadoresEspiritbarButtonItem.Enabled = false;
 
                                             info.Total = ToCurrency(info.Total, info);
                                             info.Subtotal = ToCurrency(info.Subtotal, info);
@@ -373,6 +373,8 @@ namespace AuditaNETConsumoZ.Forms
                                         else
                                             CLS_BitacoraBAL.PushBitacora("Canceladas", String.Format("{0}{1}.xml", info.Serie, info.Folio), String.Empty, 0, "Cancelada OK", info.Origen, "");
                                     }
+                                    else
+                                        MessageBox.Show(String.Format("No se pudo cancelar el documento {0}{1}.", info.Serie, info.Folio), "Información", MessageBoxButtons.OK, MessageBoxIcon.Warning);
                                 }
                             }
 

@@ -187,6 +187,7 @@ public class xANC110013Tests : IDisposable
         Assert.Equal(50m, view.Columns.First(c => c.FieldName == "ISR").SummaryItem.SummaryValue);
         Assert.True(view.Columns.First(c => c.FieldName == "RFCEmisor").Visible);
         Assert.False(view.Columns.First(c => c.FieldName == "RFCReceptor").Visible);
+        Assert.Single(((Delegate)typeof(GridView).GetField("CustomUnboundColumnData", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(view)).GetInvocationList());
     }
 
     [Fact]

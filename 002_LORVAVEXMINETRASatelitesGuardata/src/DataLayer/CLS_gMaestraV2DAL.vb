@@ -53,6 +53,7 @@ Public Class CLS_gMaestraV2DAL
         Try
             ' The caller's list is parsed and requoted before it is embedded in the IN clause.
             Origen = FormatOrigenList(Origen)
+            If String.IsNullOrEmpty(Origen) Then Return New List(Of CLS_gMaestraInfo)
 
             Dim oBookDal As New CLS_MAESTRA
             oBookDal.ConnectionString = Me.m_ConnectionString
@@ -487,6 +488,7 @@ Public Class CLS_gMaestraV2DAL
     Public Function GetEntityObjectsbyMesAño_Generic_OLD(ByVal Mes As String, ByVal Anio As Integer, ByVal IncludeXML As Boolean, ByVal FieldName As Guardata.Core.EntityObjects.CLS_gMaestraInfo.FieldNames, Optional ByVal Origen As String = "'Clientes','Proveedores','Recibos de Nómina'", Optional ByVal BookName As String = "gMaestraSAT") As List(Of EntityObjects.CLS_gMaestraInfo)
         Try
             Origen = FormatOrigenList(Origen)
+            If String.IsNullOrEmpty(Origen) Then Return New List(Of CLS_gMaestraInfo)
 
             Dim oBookDal As New CLS_MAESTRA
             oBookDal.ConnectionString = Me.m_ConnectionString
