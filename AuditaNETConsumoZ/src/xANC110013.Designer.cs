@@ -33,8 +33,8 @@ namespace AuditaNETConsumoZ.Forms
             this.OrigenlabelControl = new DevExpress.XtraEditors.LabelControl();
             this.splitContainer1 = new System.Windows.Forms.SplitContainer();
             this.ctrL_GeneralAgrupacion1 = new AuditaNETConsumoZ.Controls.CTRL_GeneralAgrupacion();
-            this.ImportGrid2Control1 = new DevExpress.XtraGrid.GridControl();
-            this.ImportGrid1View = new DevExpress.XtraGrid.Views.Grid.GridView();
+            this.ImportGridControl = new DevExpress.XtraGrid.GridControl();
+            this.ImportGridView = new DevExpress.XtraGrid.Views.Grid.GridView();
             this.MessagesStatusStrip = new System.Windows.Forms.StatusStrip();
             this.ProgramMessageStatusLabel = new System.Windows.Forms.ToolStripStatusLabel();
             this.splashScreenManager1 = new DevExpress.XtraSplashScreen.SplashScreenManager();
@@ -94,15 +94,15 @@ namespace AuditaNETConsumoZ.Forms
             this.splitContainer1.Dock = System.Windows.Forms.DockStyle.Fill;
             this.splitContainer1.FixedPanel = System.Windows.Forms.FixedPanel.Panel1;
             this.splitContainer1.Panel1.Controls.Add(this.ctrL_GeneralAgrupacion1);
-            this.splitContainer1.Panel2.Controls.Add(this.ImportGrid2Control1);
+            this.splitContainer1.Panel2.Controls.Add(this.ImportGridControl);
             this.ctrL_GeneralAgrupacion1.Dock = System.Windows.Forms.DockStyle.Fill;
             this.ctrL_GeneralAgrupacion1.AgrupacionChanged += new System.EventHandler(this.ctrL_GeneralAgrupacion1_AgrupacionChanged);
             // 
-            // ImportGrid2Control1
+            // ImportGridControl
             // 
-            this.ImportGrid2Control1.Dock = System.Windows.Forms.DockStyle.Fill;
-            this.ImportGrid2Control1.MainView = this.ImportGrid1View;
-            this.ImportGrid1View.PreviewFieldName = "ClaveProdServ";
+            this.ImportGridControl.Dock = System.Windows.Forms.DockStyle.Fill;
+            this.ImportGridControl.MainView = this.ImportGridView;
+            this.ImportGridView.PreviewFieldName = "ClaveProdServ";
             foreach (string[] campo in new[] {
                 new[] { "ID", "Documento", "" }, new[] { "Origen", "Origen", "" }, new[] { "Serie", "Serie", "" }, new[] { "Folio", "Folio", "" },
                 new[] { "FechaTimbrado", "Fecha", "d" }, new[] { "TipoComprobante", "Tipo", "" },
@@ -114,7 +114,7 @@ namespace AuditaNETConsumoZ.Forms
                 new[] { "Subtotal", "Subtotal", "c2" }, new[] { "Descuento", "Descuento", "c2" },
                 new[] { "Iva", "IVA", "c2" }, new[] { "Total", "Total", "c2" }, new[] { "Informacion", "Información", "" } })
             {
-                DevExpress.XtraGrid.Columns.GridColumn column = this.ImportGrid1View.Columns.AddField(campo[0]);
+                DevExpress.XtraGrid.Columns.GridColumn column = this.ImportGridView.Columns.AddField(campo[0]);
                 column.Name = "col" + campo[0];
                 column.Caption = campo[1];
                 column.Visible = true;
@@ -164,8 +164,8 @@ namespace AuditaNETConsumoZ.Forms
         private DevExpress.XtraEditors.LabelControl OrigenlabelControl;
         private System.Windows.Forms.SplitContainer splitContainer1;
         private AuditaNETConsumoZ.Controls.CTRL_GeneralAgrupacion ctrL_GeneralAgrupacion1;
-        private DevExpress.XtraGrid.GridControl ImportGrid2Control1;
-        private DevExpress.XtraGrid.Views.Grid.GridView ImportGrid1View;
+        private DevExpress.XtraGrid.GridControl ImportGridControl;
+        private DevExpress.XtraGrid.Views.Grid.GridView ImportGridView;
         private System.Windows.Forms.StatusStrip MessagesStatusStrip;
         private System.Windows.Forms.ToolStripStatusLabel ProgramMessageStatusLabel;
         private DevExpress.XtraSplashScreen.SplashScreenManager splashScreenManager1;

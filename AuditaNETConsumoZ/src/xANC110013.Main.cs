@@ -42,7 +42,7 @@ namespace AuditaNETConsumoZ.Forms
         DataTable dtNombresImpuestos = new DataTable();
         DataTable dtFacturasImpuestos = new DataTable();
         List<string> columnasNuevas = new List<string>();
-        GridCheckMarksSelection TempGridCheckMarkSelection;
+        GridCheckMarksSelection CheckMarkSelection;
         bool m_IsCancelledVisible = false;
         bool bEnableEvents = true;
         int DataSetCounter = 0;
@@ -50,7 +50,7 @@ namespace AuditaNETConsumoZ.Forms
         public xANC110013()
         {
             InitializeComponent();
-            TempGridCheckMarkSelection = new GridCheckMarksSelection(ImportGrid1View);
+            CheckMarkSelection = new GridCheckMarksSelection(ImportGridView);
             MonthComboBoxEdit.Items.AddRange(CLS_gMaestraBAL.Meses);
             MonthComboBoxEdit.SelectedIndex = DateTime.Today.Month - 1;
             AnioSpinEdit.EditValue = DateTime.Today.Year;
@@ -127,7 +127,7 @@ namespace AuditaNETConsumoZ.Forms
         {
             bool proveedores = origen.Trim() == "Proveedores";
             bool nomina = origen.Trim() == "Recibos de Nómina";
-            foreach (GridColumn column in ImportGrid1View.Columns)
+            foreach (GridColumn column in ImportGridView.Columns)
             {
                 if (column.FieldName.EndsWith("Emisor"))
                     column.Visible = proveedores;
@@ -139,7 +139,7 @@ namespace AuditaNETConsumoZ.Forms
         }
 
         /// <summary>A tax column's value: the document's amount of that tax.</summary>
-        void ImportGrid1View_CustomUnboundColumnData(object sender, CustomColumnDataEventArgs e)
+        void ImportGridView_CustomUnboundColumnData(object sender, CustomColumnDataEventArgs e)
         {
             gMaestraInfo info = e.Row as gMaestraInfo;
             if (!e.IsGetData || info == null)

@@ -86,7 +86,7 @@ namespace AuditaNETConsumoZ.Forms
                     case "FINISHED":
                         try
                         {
-                            ImportGrid2Control1.DataSource = null;
+                            ImportGridControl.DataSource = null;
                             if (ctrL_GeneralAgrupacion1.AgrupacionIdList.Count == 0)
                             {
                                 TrabajadoresEspiritbarButtonItem.Enabled = false;
@@ -104,27 +104,27 @@ namespace AuditaNETConsumoZ.Forms
                                 {
                                     foreach (DataRow drNombresImpuestos in dtNombresImpuestos.Rows)
                                     {
-                                        string fieldNameTempt = drNombresImpuestos["IMP"].ToString();
-                                        int sizeOfTemptSummaryCounttColumn = 0;
-                                        foreach (GridColumn gridColumns in ImportGrid1View.Columns.Reverse())
+                                        string fieldName = drNombresImpuestos["IMP"].ToString();
+                                        int existingColumnIndex = 0;
+                                        foreach (GridColumn gridColumn in ImportGridView.Columns.Reverse())
                                         {
-                                            if (fieldNameTempt == gridColumns.FieldName)
+                                            if (fieldName == gridColumn.FieldName)
                                             {
-                                                sizeOfTemptSummaryCounttColumn = gridColumns.AbsoluteIndex;
+                                                existingColumnIndex = gridColumn.AbsoluteIndex;
                                                 break;
                                             }
                                         }
 
-                                        if (sizeOfTemptSummaryCounttColumn != 0)
+                                        if (existingColumnIndex != 0)
                                         {
-                                            ImportGrid1View.Columns.RemoveAt(sizeOfTemptSummaryCounttColumn);
+                                            ImportGridView.Columns.RemoveAt(existingColumnIndex);
                                         }
 
-                                        GridColumn ImpuestoColumn = ImportGrid1View.Columns.AddField(fieldNameTempt);
-                                        ImpuestoColumn.Name = fieldNameTempt;
-                                        ImpuestoColumn.Caption = fieldNameTempt;
+                                        GridColumn ImpuestoColumn = ImportGridView.Columns.AddField(fieldName);
+                                        ImpuestoColumn.Name = fieldName;
+                                        ImpuestoColumn.Caption = fieldName;
                                         ImpuestoColumn.Visible = true;
-                                        ImpuestoColumn.FieldName = fieldNameTempt;
+                                        ImpuestoColumn.FieldName = fieldName;
                                         ImpuestoColumn.UnboundType = DevExpress.Data.UnboundColumnType.Decimal;
                                         ImpuestoColumn.DisplayFormat.FormatType = DevExpress.Utils.FormatType.Numeric;
                                         ImpuestoColumn.DisplayFormat.FormatString = "c2";
@@ -133,8 +133,8 @@ namespace AuditaNETConsumoZ.Forms
                                         ImpuestoColumn.SummaryItem.DisplayFormat = "{0:C}";
                                         ImpuestoColumn.SummaryItem.SummaryType = DevExpress.Data.SummaryItemType.Sum;
 
-                                        ImportGrid1View.CustomUnboundColumnData -= ImportGrid1View_CustomUnboundColumnData;
-                                        ImportGrid1View.CustomUnboundColumnData += ImportGrid1View_CustomUnboundColumnData;
+                                        ImportGridView.CustomUnboundColumnData -= ImportGridView_CustomUnboundColumnData;
+                                        ImportGridView.CustomUnboundColumnData += ImportGridView_CustomUnboundColumnData;
                                         columnasNuevas.Add(ImpuestoColumn.FieldName);
                                     }
                                 }
@@ -166,10 +166,10 @@ namespace AuditaNETConsumoZ.Forms
                             if (m_gMaestraList != null && m_gMaestraList.Count > 0 && ctrL_GeneralAgrupacion1.AgrupacionIdList != null && ctrL_GeneralAgrupacion1.AgrupacionIdList.Count > 0)
                             {
                                 Cursor = Cursors.WaitCursor;
-                                string temptString = string.Empty;
-                                string temptFolderTipoComprobante = string.Empty;
+                                string origen = string.Empty;
+                                string tipoComprobante = string.Empty;
 
-                                TempGridCheckMarkSelection.ClearSelection();
+                                CheckMarkSelection.ClearSelection();
 
                                 List<gMaestraInfo> gMaestraList = new List<gMaestraInfo>();
 
@@ -196,21 +196,21 @@ namespace AuditaNETConsumoZ.Forms
                                             info.Descuento = ToCurrency(info.Descuento, info);
                                             info.SeConvirtioMXN = true;
                                             gMaestraList.Add(info);
-                                            temptString = info.Origen;
-                                            temptFolderTipoComprobante = info.TipoComprobante.Trim().ToUpper();
+                                            origen = info.Origen;
+                                            tipoComprobante = info.TipoComprobante.Trim().ToUpper();
                                         }
                                     }
                                 }
 
                                 //-- Configure gridview
-                                if (!String.IsNullOrEmpty(temptString))
+                                if (!String.IsNullOrEmpty(origen))
                                 {
-                                    verifyGridLayout(temptString);
+                                    verifyGridLayout(origen);
                                 }
 
                                 //-- Load datasource
-                                ImportGrid2Control1.DataSource = gMaestraList;
-                                ImportGrid1View.ExpandAllGroups();
+                                ImportGridControl.DataSource = gMaestraList;
+                                ImportGridView.ExpandAllGroups();
                             }
 
                             if (CurrentSettings.ImportEspirit)
@@ -259,11 +259,11 @@ namespace AuditaNETConsumoZ.Forms
                 this.Cursor = Cursors.WaitCursor;
                 try
                 {
-                    if (TempGridCheckMarkSelection != null && TempGridCheckMarkSelection.SelectedCount > 0)
+                    if (CheckMarkSelection != null && CheckMarkSelection.SelectedCount > 0)
                     {
                         List<GuardataMaestraInfo> SelectedList = new List<GuardataMaestraInfo>();
-                        for (int Index = 0; Index < TempGridCheckMarkSelection.SelectedCount; Index++)
-                            SelectedList.Add(TempGridCheckMarkSelection.GetSelectedRow(Index) as GuardataMaestraInfo);
+                        for (int Index = 0; Index < CheckMarkSelection.SelectedCount; Index++)
+                            SelectedList.Add(CheckMarkSelection.GetSelectedRow(Index) as GuardataMaestraInfo);
 
                         if (SelectedList.Count > 0)
                         {
@@ -273,7 +273,7 @@ namespace AuditaNETConsumoZ.Forms
                                 form.CurrentSettings = this.CurrentSettings;
                                 form.ShowDialog();
                             }
-                            TempGridCheckMarkSelection.ClearSelection();
+                            CheckMarkSelection.ClearSelection();
                         }
                     }
                 }
@@ -297,13 +297,13 @@ namespace AuditaNETConsumoZ.Forms
                 this.Cursor = Cursors.WaitCursor;
                 try
                 {
-                    if (TempGridCheckMarkSelection != null && TempGridCheckMarkSelection.SelectedCount > 0)
+                    if (CheckMarkSelection != null && CheckMarkSelection.SelectedCount > 0)
                     {
                         if (MessageBox.Show("Confirma que desea mover los registros seleccionados a otro ejercicio?", "Información", MessageBoxButtons.YesNo, MessageBoxIcon.Information) == System.Windows.Forms.DialogResult.Yes)
                         {
                             List<GuardataMaestraInfo> SelectedList = new List<GuardataMaestraInfo>();
-                            for (int Index = 0; Index < TempGridCheckMarkSelection.SelectedCount; Index++)
-                                SelectedList.Add(TempGridCheckMarkSelection.GetSelectedRow(Index) as GuardataMaestraInfo);
+                            for (int Index = 0; Index < CheckMarkSelection.SelectedCount; Index++)
+                                SelectedList.Add(CheckMarkSelection.GetSelectedRow(Index) as GuardataMaestraInfo);
 
                             if (SelectedList.Count > 0)
                             {
@@ -333,13 +333,13 @@ namespace AuditaNETConsumoZ.Forms
 
         private void ShowInfobarButtonItem_ItemClick(object sender, ItemClickEventArgs e)
         {
-            if (ImportGrid1View.OptionsView.ShowPreview)
+            if (ImportGridView.OptionsView.ShowPreview)
             {
-                ImportGrid1View.OptionsView.ShowPreview = false;
+                ImportGridView.OptionsView.ShowPreview = false;
             }
             else
             {
-                ImportGrid1View.OptionsView.ShowPreview = true;
+                ImportGridView.OptionsView.ShowPreview = true;
             }
         }
 
@@ -351,13 +351,13 @@ namespace AuditaNETConsumoZ.Forms
                 this.Cursor = Cursors.WaitCursor;
                 try
                 {
-                    if ((TempGridCheckMarkSelection != null && TempGridCheckMarkSelection.SelectedCount > 0) && !TempGridCheckMarkSelection.IsSelectedAll)
+                    if ((CheckMarkSelection != null && CheckMarkSelection.SelectedCount > 0) && !CheckMarkSelection.IsSelectedAll)
                     {
                         if (MessageBox.Show("Confirma que desea cancelar los documentos seleccionados?", "Información", MessageBoxButtons.YesNo, MessageBoxIcon.Information) == System.Windows.Forms.DialogResult.Yes)
                         {
-                            for (int Index = 0; Index < TempGridCheckMarkSelection.SelectedCount; Index++)
+                            for (int Index = 0; Index < CheckMarkSelection.SelectedCount; Index++)
                             {
-                                GuardataMaestraInfo info = (TempGridCheckMarkSelection.GetSelectedRow(Index) as GuardataMaestraInfo);
+                                GuardataMaestraInfo info = (CheckMarkSelection.GetSelectedRow(Index) as GuardataMaestraInfo);
 
                                 if (info != null)
                                 {
@@ -380,7 +380,7 @@ namespace AuditaNETConsumoZ.Forms
 
                             bEnableEvents = true;
                             SearchSimpleButton.PerformClick();
-                            bEnableEvents = false; // Prevents user from clicking bitton 2x when cancelling
+                            bEnableEvents = false; // Prevents user from clicking button 2x when cancelling
                         }
                     }
                 }
@@ -477,7 +477,7 @@ namespace AuditaNETConsumoZ.Forms
         #region Datatable
         private void Relations_CollectionChanged(object sender, EventArgs e)
         {
-            System.ComponentModel.CollectionChangeEventArgs args = (System.ComponentModel.CollectionChangeEventArgs)(object)e;
+            System.ComponentModel.CollectionChangeEventArgs args = (System.ComponentModel.CollectionChangeEventArgs)e;
             DataRelation relation = (DataRelation)args.Element;
             relation.ChildTable.TableName = relation.ChildTable.TableName + DataSetCounter;
             relation.RelationName = relation.RelationName + DataSetCounter;

@@ -130,7 +130,7 @@ public class xANC110013Tests : IDisposable
 
     List<gMaestraInfo> Documents()
     {
-        return (Get<GridControl>("ImportGrid2Control1").DataSource as List<gMaestraInfo>) ?? new List<gMaestraInfo>();
+        return (Get<GridControl>("ImportGridControl").DataSource as List<gMaestraInfo>) ?? new List<gMaestraInfo>();
     }
 
     string Summary()
@@ -141,10 +141,10 @@ public class xANC110013Tests : IDisposable
 
     void Check(params int[] ids)
     {
-        GridControl grid = Get<GridControl>("ImportGrid2Control1");
+        GridControl grid = Get<GridControl>("ImportGridControl");
         for (int i = 0; i < grid.Rows.Count; i++)
             if (ids.Contains(((gMaestraInfo)grid.Rows[i].DataBoundItem).ID))
-                Get<GridCheckMarksSelection>("TempGridCheckMarkSelection").SelectRow(i, true);
+                Get<GridCheckMarksSelection>("CheckMarkSelection").SelectRow(i, true);
     }
 
     void Press(string button)
@@ -177,7 +177,7 @@ public class xANC110013Tests : IDisposable
         Assert.Equal(new[] { 1, 2 }, Documents().Select(d => d.ID));
         Assert.Equal(232m, Documents()[1].Total);
         Assert.Equal("01010101,84111506", Documents()[0].ClaveProdServ);
-        GridView view = Get<GridView>("ImportGrid1View");
+        GridView view = Get<GridView>("ImportGridView");
         Assert.Equal(48m, view.Columns.First(c => c.FieldName == "IVA").SummaryItem.SummaryValue);
         Assert.True(view.Columns.First(c => c.FieldName == "RFCReceptor").Visible);
 
@@ -212,7 +212,7 @@ public class xANC110013Tests : IDisposable
         Press("AgrupacionBarButtonItem");
         Assert.Equal(7L, Scalar("SELECT AgrupacionId FROM gMaestraSAT WHERE NUM_DOC = 2"));
         Assert.Equal(1L, Scalar("SELECT AgrupacionId FROM gMaestraSAT WHERE NUM_DOC = 1"));
-        Assert.Equal(0, Get<GridCheckMarksSelection>("TempGridCheckMarkSelection").SelectedCount);
+        Assert.Equal(0, Get<GridCheckMarksSelection>("CheckMarkSelection").SelectedCount);
     }
 
     [Fact]
@@ -234,7 +234,7 @@ public class xANC110013Tests : IDisposable
     public void Info_ShowsAndHidesThePreviewOfEachDocument()
     {
         Search();
-        GridControl grid = Get<GridControl>("ImportGrid2Control1");
+        GridControl grid = Get<GridControl>("ImportGridControl");
         Press("ShowInfobarButtonItem");
         Assert.Equal("01010101,84111506", grid.Rows[0].Cells["Preview"].Value);
         Press("ShowInfobarButtonItem");
