@@ -11,11 +11,7 @@ Namespace DataLayer
 Public Class CLS_gMaestraV2DAL
     Private HeaderTableName As String = String.Empty
 
-    ''' <summary>
-    ''' The field is declared without a type, so it is held as Object and the property casts it
-    ''' back.
-    ''' </summary>
-    Private m_fieldName = New Guardata.Core.EntityObjects.CLS_gMaestraInfo.FieldNames
+    Private m_fieldName As New Guardata.Core.EntityObjects.CLS_gMaestraInfo.FieldNames
 
     Private m_ConnectionString As String
     Public Property ConnectionString() As String
@@ -29,7 +25,7 @@ Public Class CLS_gMaestraV2DAL
 
     Public Property FieldName() As Guardata.Core.EntityObjects.CLS_gMaestraInfo.FieldNames
         Get
-            Return CType(m_fieldName, Guardata.Core.EntityObjects.CLS_gMaestraInfo.FieldNames)
+            Return m_fieldName
         End Get
         Set(ByVal value As Guardata.Core.EntityObjects.CLS_gMaestraInfo.FieldNames)
             m_fieldName = value
@@ -119,8 +115,6 @@ Public Class CLS_gMaestraV2DAL
                     ' (Maestra.Origen IN ('Clientes','Recibos de Nómina') and Maestra.Serie in
                     ' (...)))", where the actual column names come from FieldName.
                     Dim Where As String = String.Format(" AND (({0}) or ({1}))", whereSucursal, whereOrigen)
-
-                    Dim Sql2 As String
 
                     Dim strSQLString As New Text.StringBuilder
                     With strSQLString
@@ -449,8 +443,6 @@ Public Class CLS_gMaestraV2DAL
 
                     End With
 
-                    Sql2 = strSQLString.ToString
-
                     ' The whole batch runs in one call on ConnectionString, and #TMP4 is created
                     ' and dropped inside it.
                     Dim dtResultado As DataTable = SqlHelper.ExecuteDatatable(strSQLString.ToString(), Me.ConnectionString)
@@ -534,8 +526,6 @@ Public Class CLS_gMaestraV2DAL
                     End If
 
                     Dim Where As String = String.Format(" AND (({0}) or ({1}))", whereSucursal, whereOrigen)
-
-                    Dim Sql2 As String
 
                     Dim strSQLString As New Text.StringBuilder
                     With strSQLString
@@ -823,8 +813,6 @@ Public Class CLS_gMaestraV2DAL
                         )
 
                     End With
-
-                    Sql2 = strSQLString.ToString
 
                     Dim dtResultado As DataTable = SqlHelper.ExecuteDatatable(strSQLString.ToString(), Me.ConnectionString)
 
